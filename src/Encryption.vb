@@ -28,7 +28,7 @@ Module Encryption
                 I_Asc = I_Asc - 126 + 32
             End If
 
-            S_Ret = S_Ret & Chr$(I_Asc)
+            S_Ret = S_Ret & Chr(I_Asc)
 
         Next
         EnCrypt = S_Ret
@@ -59,7 +59,7 @@ Module Encryption
                 I_Asc = 94 + I_Asc
             End If
 
-            S_Ret = S_Ret & Chr$(I_Asc)
+            S_Ret = S_Ret & Chr(I_Asc)
 
         Next
         DeCrypt = S_Ret
@@ -90,7 +90,7 @@ Module Encryption
                 I_Asc = I_Asc - 126 + 32
             End If
 
-            S_Ret = S_Ret & Chr$(I_Asc)
+            S_Ret = S_Ret & Chr(I_Asc)
 
         Next
         EnCrypt2 = S_Ret
@@ -123,7 +123,7 @@ Module Encryption
                 I_Asc = 94 + I_Asc
             End If
 
-            S_Ret = S_Ret & Chr$(I_Asc)
+            S_Ret = S_Ret & Chr(I_Asc)
 
         Next
         DeCrypt2 = S_Ret
