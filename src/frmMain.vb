@@ -59,7 +59,7 @@ Public Class frmMain
 
         Try
             Dim objDownloader As New System.Net.WebClient
-            objDownloader.DownloadFile("https://downloads.example/UpdaterM/MockTrading.lnk", (Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\MockTrading.lnk"))
+            objDownloader.DownloadFile(System.Configuration.ConfigurationManager.AppSettings("ServerFolder") & "/MockTrading.lnk", (Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\MockTrading.lnk"))
         Catch ex As Exception
             MsgBox("DownloadFile [Link File] : " & ex.Message)
             End

@@ -26,7 +26,7 @@ Module modConfig
 
         Try
             Dim webclient As New Net.WebClient()
-            webclient.DownloadFile("https://downloads.example/UpdaterM/Updater.ini", "Updater.cfg")
+            webclient.DownloadFile(System.Configuration.ConfigurationManager.AppSettings("ServerFolder") & "/Updater.ini", "Updater.cfg")
         Catch ex As Exception
             MsgBox("DownloadFile : " & ex.Message)
             End
