@@ -44,13 +44,13 @@ Public Class clsFtp
         If m_CommandSocket.Connected Then
 
             Do
-                bytesRead = m_CommandSocket.Receive(strReply)
+                bytesRead = m_CommandSocket.Receive(strReply, 1, SocketFlags.None)
 
                 If bytesRead > 0 Then
-                    strResult = strResult + Encoding.ASCII.GetString(strReply)
+                    strResult = strResult + Encoding.ASCII.GetString(strReply, 0, bytesRead)
                 End If
 
-            Loop While bytesRead <= 0
+            Loop While bytesRead <= 0 OrElse Not strResult.EndsWith(vbLf)
 
         End If
 
