@@ -50,13 +50,14 @@ Public Class clsFtp
                     strResult = strResult + Encoding.ASCII.GetString(strReply, 0, bytesRead)
                 End If
 
-            Loop While bytesRead <= 0 OrElse Not strResult.EndsWith(vbLf)
+            Loop While bytesRead > 0 AndAlso Not RegularExpressions.Regex.IsMatch(strResult, "(^|\n)\d{3} .*\n$")
 
         End If
 
-        strResult = strResult.Replace("\r\n", "")
+        strResult = strResult.Replace(vbCrLf, "")
         If bMultiLine Then
-            strTokens = Split(strResult, "\n")
+            strTokens = Split(strResult, vbLf)
+            strResult = ""
             For i = 0 To strTokens.GetLength(0) - 1
                 strResult = strResult + strTokens(i)
             Next
@@ -147,7 +148,7 @@ Public Class clsFtp
         sOut = ReadReply()
 
         If Not (ReplyContains("150", sOut, strErrorCode, strErrorMessage)) Then
-            If Not (ReplyContains("150", sOut, strErrorCode, strErrorMessage)) Then
+            If Not (ReplyContains("125", sOut, strErrorCode, strErrorMessage)) Then
                 Throw New FtpClientException(CInt(strErrorCode), strCommand & vbCrLf & _
                                              strErrorMessage)
             End If
@@ -189,9 +190,9 @@ Public Class clsFtp
 
 #Region "Events"
 
-    Public Event BeforeDownloading(ByVal pFileSize As Integer, ByVal pfilename As String)
-    Public Event Downloading(ByVal pGetSize As Integer, ByVal pCuntSize As Integer, ByVal tTotalSize As Integer, ByVal pVel As Single)
-    Public Event AfterDownloading(ByVal pFileSize As Integer, ByVal pfilename As String)
+    Public Event BeforeDownloading(ByVal pFileSize As Long, ByVal pfilename As String)
+    Public Event Downloading(ByVal pGetSize As Integer, ByVal pCuntSize As Long, ByVal tTotalSize As Long, ByVal pVel As Single)
+    Public Event AfterDownloading(ByVal pFileSize As Long, ByVal pfilename As String)
     Public Event BeforeUploading(ByVal pFileSize As Integer, ByVal pfilename As String)
     Public Event Uploading(ByVal pGetSize As Integer, ByVal pCuntSize As Integer, ByVal tTotalSize As Integer, ByVal pVel As Single)
     Public Event AfterUploading(ByVal pFileSize As Integer, ByVal pfilename As String)
@@ -335,8 +336,8 @@ Public Class clsFtp
     Public Sub DownloadFile(ByVal sLocalFilename As String, ByVal sRemoteFilename As String)
 
         Dim output As IO.FileStream = Nothing
-        Dim bytesTotal As Int32 = 0
-        Dim mDataSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        Dim bytesTotal As Int64 = 0
+        Dim mDataSocket As Socket = Nothing
 
         If Not bConnectionOpen Then
             Throw New FtpClientException(0, "DownloadFile" & vbCrLf & _
@@ -369,56 +370,58 @@ Public Class clsFtp
                                          Ex.Message)
         End Try
 
-        Select Case m_Transfermode
-            Case TransferMode.Ascii
-                SendFTPCommand("TYPE A")
-                ReadReply()
-            Case TransferMode.Binary
-                SendFTPCommand("TYPE I")
-                ReadReply()
-        End Select
+        Try
+            Select Case m_Transfermode
+                Case TransferMode.Ascii
+                    SendFTPCommand("TYPE A")
+                    ReadReply()
+                Case TransferMode.Binary
+                    SendFTPCommand("TYPE I")
+                    ReadReply()
+            End Select
 
-        ReadyDataSocketAndSendCommand("RETR " & sRemoteFilename, "DownloadFile", mDataSocket)
+            ReadyDataSocketAndSendCommand("RETR " & sRemoteFilename, "DownloadFile", mDataSocket)
 
-        RaiseEvent BeforeDownloading(bytesTotal, sRemoteFilename)
+            RaiseEvent BeforeDownloading(bytesTotal, sRemoteFilename)
 
-        Dim bytes(BUFFSIZE) As Byte
-        Dim intRead As Integer = 0
+            Dim bytes(BUFFSIZE) As Byte
+            Dim intRead As Integer = 0
 
-        Dim sw As New Stopwatch
-        Dim lSpeed As Long
-        Dim fKBS As Single
-        Dim lBytesTransferred As Int64 = 0
-        Do
-            sw.Start()
-            intRead = mDataSocket.Receive(bytes, 0, BUFFSIZE, SocketFlags.None)
-            If intRead <= 0 Then
-                Exit Do
-            End If
-            output.Write(bytes, 0, intRead)
+            Dim sw As New Stopwatch
+            Dim lSpeed As Long
+            Dim fKBS As Single
+            Dim lBytesTransferred As Int64 = 0
+            Do
+                sw.Start()
+                intRead = mDataSocket.Receive(bytes, 0, BUFFSIZE, SocketFlags.None)
+                If intRead <= 0 Then
+                    Exit Do
+                End If
+                output.Write(bytes, 0, intRead)
 
-            lBytesTransferred = lBytesTransferred + intRead
-            sw.Stop()
-            lSpeed = sw.ElapsedMilliseconds
-            sw.Reset()
+                lBytesTransferred = lBytesTransferred + intRead
+                sw.Stop()
+                lSpeed = sw.ElapsedMilliseconds
+                sw.Reset()
 
-            If lSpeed = 0 Then
-                fKBS = 0
-            Else
-                fKBS = CSng(((intRead / 1024) / (lSpeed / 1000.0F)))
-            End If
+                If lSpeed = 0 Then
+                    fKBS = 0
+                Else
+                    fKBS = CSng(((intRead / 1024) / (lSpeed / 1000.0F)))
+                End If
 
-            System.Windows.Forms.Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
 
-            RaiseEvent Downloading(intRead, CInt(lBytesTransferred), bytesTotal, fKBS)
+                RaiseEvent Downloading(intRead, lBytesTransferred, bytesTotal, fKBS)
 
-        Loop
-        bytes = Nothing
-
-        output.Close()
-        output = Nothing
-        mDataSocket.Disconnect(False)
-        mDataSocket = Nothing
+            Loop
+            bytes = Nothing
+        Finally
+            output.Close()
+            output = Nothing
+            If mDataSocket IsNot Nothing Then mDataSocket.Close()
+            mDataSocket = Nothing
+        End Try
         Threading.Thread.Sleep(100)
         ReadReply()
 
@@ -430,11 +433,12 @@ Public Class clsFtp
         If bConnectionOpen Then
             bConnectionOpen = False
             SendFTPCommand("QUIT")
+            m_CommandSocket.Close()
         End If
     End Sub
 
-    Public Function GetFileSize(ByVal pFilename As String) As Integer
-        Dim m_CommandTCP As New TcpClient()
+    Public Function GetFileSize(ByVal pFilename As String) As Long
+        Dim m_CommandTCP As TcpClient = Nothing
         Dim strOut As String = ""
         Dim asciiEncoding As Encoding = System.Text.Encoding.ASCII
         SendFTPCommand("SIZE " & pFilename)
@@ -448,7 +452,7 @@ Public Class clsFtp
                 GetFileSize = 0
             End If
         Else
-            GetFileSize = CInt(Val(Mid(strOut, 5)))
+            GetFileSize = CLng(Val(Mid(strOut, 5)))
         End If
 
     End Function
@@ -469,6 +473,7 @@ Public Class clsFtp
             Throw New FtpClientException(CInt(strErrorCode), XferMode.ToString & vbCrLf & _
                                          strErrorMessage)
         End If
+        m_Transfermode = XferMode
 
         Return "OK"
     End Function
