@@ -328,6 +328,8 @@ Public Class frmMain
                         System.IO.File.Delete(TempFileName)
                     End If
                 Catch ex As Exception
+                    System.IO.File.Delete(TempFileName)
+                    Throw
                 End Try
                 IncrementProgress()
             End If

@@ -41,4 +41,23 @@ Public Class UpdateTests
         Assert.Equal(New DateTime(2026, 11, 4, 9, 15, 0), File.GetLastWriteTimeUtc(Path.Combine(InstallDir, "data/prices.csv")))
         Assert.Equal(New DateTime(2026, 11, 5, 8, 0, 0), File.GetLastWriteTimeUtc(Path.Combine(InstallDir, "data/history/2024.csv")))
     End Sub
+
+    <Fact>
+    Public Sub DownloadFiles_RaisesAndRemovesTheTempFileWhenAFileInUseCannotBeReplaced()
+        Dim Root As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+        Updater.modConfig.RemoteUri = "http://127.0.0.1:8765/UpdaterM/update"
+        Updater.modConfig.InstallDir = Directory.CreateDirectory(Path.Combine(Root, "App")).FullName
+        Updater.modConfig.TempDir = Directory.CreateDirectory(Path.Combine(Root, "Temp")).FullName
+        Dim Manifest As New Xml.XmlDocument()
+        Manifest.Load(Path.Combine(ServedDir, "manifest.xml"))
+        'settings.ini is out of date and open in the program
+        Dim InUse As String = Path.Combine(Updater.modConfig.InstallDir, "settings.ini")
+        File.WriteAllText(InUse, "old settings")
+
+        Using Form As New Updater.frmMain(), Reader As New FileStream(InUse, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Dim DownloadFiles As MethodInfo = GetType(Updater.frmMain).GetMethod("DownloadFiles", BindingFlags.Instance Or BindingFlags.NonPublic)
+            Assert.Throws(Of TargetInvocationException)(Sub() DownloadFiles.Invoke(Form, {Manifest, Manifest.SelectNodes("update/File"), ""}))
+        End Using
+        Assert.Empty(Directory.GetFiles(Updater.modConfig.TempDir))
+    End Sub
 End Class
