@@ -438,9 +438,7 @@ Public Class clsFtp
     End Sub
 
     Public Function GetFileSize(ByVal pFilename As String) As Long
-        Dim m_CommandTCP As TcpClient = Nothing
         Dim strOut As String = ""
-        Dim asciiEncoding As Encoding = System.Text.Encoding.ASCII
         SendFTPCommand("SIZE " & pFilename)
 
         strOut = ReadReply()

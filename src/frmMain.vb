@@ -282,7 +282,6 @@ Public Class frmMain
     End Sub
 
     Private Sub DownloadFiles(ByVal m_xmld As XmlDocument, ByVal m_nodeFilelist As XmlNodeList, ByVal DirectoryPath As String)
-        Dim objDownloader As New System.Net.WebClient
         Dim m_node As XmlNode = Nothing
         Dim TempFileName As String
         Dim UpdateResult As Boolean
