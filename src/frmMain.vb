@@ -232,7 +232,7 @@ Public Class frmMain
             End Try
 
             If RunAfterUpdate Then
-                Shell(InstallDir & "\\" & InstallFile & " " & CommandLine, AppWinStyle.NormalFocus)
+                Shell(InstallDir & "\" & InstallFile & " " & CommandLine, AppWinStyle.NormalFocus)
                 End
             End If
 
