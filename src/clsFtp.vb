@@ -191,10 +191,10 @@ Public Class clsFtp
 #Region "Events"
 
     Public Event BeforeDownloading(ByVal pFileSize As Long, ByVal pfilename As String)
-    Public Event Downloading(ByVal pGetSize As Integer, ByVal pCuntSize As Long, ByVal tTotalSize As Long, ByVal pVel As Single)
+    Public Event Downloading(ByVal pGetSize As Integer, ByVal pCurSize As Long, ByVal tTotalSize As Long, ByVal pVel As Single)
     Public Event AfterDownloading(ByVal pFileSize As Long, ByVal pfilename As String)
     Public Event BeforeUploading(ByVal pFileSize As Integer, ByVal pfilename As String)
-    Public Event Uploading(ByVal pGetSize As Integer, ByVal pCuntSize As Integer, ByVal tTotalSize As Integer, ByVal pVel As Single)
+    Public Event Uploading(ByVal pGetSize As Integer, ByVal pCurSize As Integer, ByVal tTotalSize As Integer, ByVal pVel As Single)
     Public Event AfterUploading(ByVal pFileSize As Integer, ByVal pfilename As String)
 
 #End Region

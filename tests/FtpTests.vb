@@ -8,9 +8,9 @@ Public Class FtpTests
         Events.Add("Before " & pFileSize & " " & pfilename)
     End Sub
 
-    Private Sub Ftp_Downloading(ByVal pGetSize As Integer, ByVal pCuntSize As Long, ByVal tTotalSize As Long, ByVal pVel As Single) Handles Ftp.Downloading
+    Private Sub Ftp_Downloading(ByVal pGetSize As Integer, ByVal pCurSize As Long, ByVal tTotalSize As Long, ByVal pVel As Single) Handles Ftp.Downloading
         Received += pGetSize
-        Events.Add("Downloading " & pCuntSize & " of " & tTotalSize)
+        Events.Add("Downloading " & pCurSize & " of " & tTotalSize)
     End Sub
 
     Private Sub Ftp_AfterDownloading(ByVal pFileSize As Long, ByVal pfilename As String) Handles Ftp.AfterDownloading
